@@ -23,7 +23,7 @@ Public Class mrTextbox
     Private Triangle As Pen = Pens.Transparent
     Private PICpadd As PictureBox
     Private intFlash As Integer = 0
-    Private BufferColor As Color
+    Private BufferColor As Color = SystemColors.Window
     Private MoveKeyPressed As Boolean
 
 
