@@ -8,10 +8,6 @@ Public Class mrMenue
     ''' </summary>
     Public Event MenueItemClicked(sender As Object)
 
-    Public Sub New()
-        InitializeComponent()
-    End Sub
-
     Private Sub mnCopy_Click(sender As System.Object, e As System.EventArgs) Handles mnCopy.Click
         RaiseEvent MenueItemClicked(sender)
     End Sub
