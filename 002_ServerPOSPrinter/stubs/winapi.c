@@ -11,7 +11,7 @@
 
 typedef struct { void *pDatatype; void *pDevMode; int DesiredAccess; } PRINTER_DEFAULTS;
 typedef struct { uint16_t *pDocName; uint16_t *pOutputFile; uint16_t *pDataType; } DOCINFOW;
-typedef struct { char name[256]; int job; int doc_open; } PRINTER;
+typedef struct { char *name; int job; int doc_open; } PRINTER;
 
 static __thread int last_error;
 
@@ -26,37 +26,27 @@ int GetLastError(void) { return last_error; }
 int OpenPrinterA(const char *pPrinterName, PRINTER **phPrinter, PRINTER_DEFAULTS *pDefault)
 {
     cups_dest_t *dest = cupsGetNamedDest(CUPS_HTTP_DEFAULT, pPrinterName, NULL);
-    if (dest == NULL || strlen(pPrinterName) >= sizeof((*phPrinter)->name))
+    if (dest == NULL)
         return fail(IPP_STATUS_ERROR_NOT_FOUND);
     cupsFreeDests(1, dest);
     *phPrinter = calloc(1, sizeof(PRINTER));
-    strcpy((*phPrinter)->name, pPrinterName);
+    (*phPrinter)->name = strdup(pPrinterName);
     return 1;
 }
 
-/* The document name as UTF-8, for the job's title. */
-static void utf8(const uint16_t *w, char *out, size_t size)
+/* The document name, for the job's title; characters past ASCII become '?'. */
+static void ascii(const uint16_t *w, char *out, size_t size)
 {
     size_t n = 0;
-    for (; w != NULL && *w != 0 && n + 4 < size; w++) {
-        if (*w < 0x80) {
-            out[n++] = (char)*w;
-        } else if (*w < 0x800) {
-            out[n++] = (char)(0xC0 | (*w >> 6));
-            out[n++] = (char)(0x80 | (*w & 0x3F));
-        } else {
-            out[n++] = (char)(0xE0 | (*w >> 12));
-            out[n++] = (char)(0x80 | ((*w >> 6) & 0x3F));
-            out[n++] = (char)(0x80 | (*w & 0x3F));
-        }
-    }
+    for (; w != NULL && *w != 0 && n + 1 < size; w++)
+        out[n++] = *w < 0x80 ? (char)*w : '?';
     out[n] = 0;
 }
 
 int StartDocPrinterW(PRINTER *hPrinter, int level, DOCINFOW *pDI)
 {
     char title[256];
-    utf8(pDI->pDocName, title, sizeof(title));
+    ascii(pDI->pDocName, title, sizeof(title));
     hPrinter->job = cupsCreateJob(CUPS_HTTP_DEFAULT, hPrinter->name, title, 0, NULL);
     if (hPrinter->job == 0)
         return fail(cupsLastError());
@@ -95,6 +85,7 @@ int EndDocPrinter(PRINTER *hPrinter)
 
 int ClosePrinter(PRINTER *hPrinter)
 {
+    free(hPrinter->name);
     free(hPrinter);
     return 1;
 }
