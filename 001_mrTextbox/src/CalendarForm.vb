@@ -45,6 +45,7 @@ Public Class CalendarForm
         If Not pubCreando Then
             ' Writes the date in the current culture's short format.
             _textBox.Text = e.Start.ToShortDateString
+            DialogResult = DialogResult.OK
             ' Hidden, not closed, so it can be shown again.
             Me.Visible = False
         End If
@@ -52,6 +53,7 @@ Public Class CalendarForm
 
     Private Sub CalendarForm_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         If e.KeyCode = Keys.Escape Then
+            DialogResult = DialogResult.Cancel
             Hide()
         End If
     End Sub
@@ -61,6 +63,7 @@ Public Class CalendarForm
     End Sub
 
     Private Sub CalendarForm_Deactivate(sender As Object, e As EventArgs) Handles Me.Deactivate
+        DialogResult = DialogResult.Cancel
         Me.Hide()
     End Sub
 

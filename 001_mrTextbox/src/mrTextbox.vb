@@ -148,6 +148,7 @@ Public Class mrTextbox
         ' CM, where pasted text is checked by InputType.
         Me.ShortcutsEnabled = False
 
+        Me.ContextMenu = Nothing
         Me.ContextMenuStrip = Me.CM
         'SET THE TIMER FOR FLASH
         Me.timerFlash.Interval = 250

@@ -18,19 +18,56 @@ Public Class ControlPartsTests
     End Sub
 
     <Fact>
-    Public Sub CalendarButtonOpensItUnderTheBox()
+    Public Sub CalendarButtonOpensItUnderTheBoxAndGivesTheFormBack()
         Dim box As mrTextbox = Shown(mrTextbox._IType.Date, showCalendar:=True)
         Dim opened As Point
-        Dim closer As New Timer With {.Interval = 100, .Enabled = True}
-        AddHandler closer.Tick, Sub()
-                                    Dim calendar As CalendarForm = Application.OpenForms.OfType(Of CalendarForm)().FirstOrDefault(Function(f) f.Visible)
+        Dim picker As New Timer With {.Interval = 100, .Enabled = True}
+        AddHandler picker.Tick, Sub()
+                                    Dim calendar As CalendarForm = Application.OpenForms.OfType(Of CalendarForm)().FirstOrDefault(Function(f) f.Visible AndAlso Not f.pubCreando)
                                     If calendar Is Nothing Then Return
-                                    closer.Stop()
+                                    picker.Stop()
                                     opened = calendar.Location
-                                    calendar.DialogResult = DialogResult.Cancel
+                                    Raise(calendar.Controls.OfType(Of MonthCalendar).Single(), "OnDateSelected", New DateRangeEventArgs(#1/14/2027#, #1/14/2027#))
                                 End Sub
         box.Controls.OfType(Of Button).Single().PerformClick()
         Assert.Equal(box.PointToScreen(New Point(0, box.Height)), opened)
+        Assert.Equal("14/01/2027", box.Text)
+        Assert.True(Form.Enabled)
+    End Sub
+
+    <Fact>
+    Public Sub RightClickOpensTheControlsOwnMenu()
+        Dim box As mrTextbox = Shown()
+        Dim corner As Point = box.PointToScreen(New Point(5, 5))
+        ' Mono's own menu would hold the thread in a loop of its own, which a quit message ends.
+        Dim held As New Threading.Timer(Sub() box.BeginInvoke(New MethodInvoker(AddressOf Application.ExitThread)), Nothing, 3000, Threading.Timeout.Infinite)
+        Raise(box, "WndProc", Message.Create(box.Handle, &H7B, box.Handle, New IntPtr(corner.Y << 16 Or corner.X)))
+        held.Dispose()
+        Assert.True(PumpUntil(Function() box.ContextMenuStrip.Visible))
+        box.ContextMenuStrip.Close()
+    End Sub
+
+    <Fact>
+    Public Sub EnterMovesFocusOnAndUpMovesItBack()
+        Dim first As New mrTextbox, second As New mrTextbox With {.Top = 40}
+        Form.Controls.AddRange({first, second})
+        ' Each key is raised once its box holds the focus; SendKeys needs the form's own message loop.
+        Dim moves = {(first, Keys.Enter), (second, Keys.Up)}
+        Dim done As Integer
+        Dim limit As Date = Now.AddSeconds(10)
+        Dim stepper As New Timer With {.Interval = 100, .Enabled = True}
+        AddHandler stepper.Tick, Sub()
+                                     If done < moves.Length AndAlso Form.ActiveForm Is Form AndAlso Form.ActiveControl Is moves(done).Item1 Then
+                                         KeyDown(moves(done).Item1, moves(done).Item2)
+                                         done += 1
+                                     ElseIf (done = moves.Length AndAlso Form.ActiveControl Is first) OrElse Now > limit Then
+                                         stepper.Stop()
+                                         Form.Close()
+                                     End If
+                                 End Sub
+        Form.ShowDialog()
+        Assert.Equal(moves.Length, done)
+        Assert.Same(first, Form.ActiveControl)
     End Sub
 
     <Fact>

@@ -24,7 +24,7 @@ Public MustInherit Class ShownBox
         Return box
     End Function
 
-    Protected Shared Function Raise(Of T As EventArgs)(target As Control, method As String, e As T) As T
+    Protected Shared Function Raise(Of T)(target As Control, method As String, e As T) As T
         target.GetType().GetMethod(method, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(target, {e})
         Return e
     End Function
