@@ -43,8 +43,8 @@ Public Class CalendarForm
     Private Sub Calendar_DateSelected(sender As Object, e As DateRangeEventArgs)
         ' Ignores selections until Shown has cleared the flag.
         If Not pubCreando Then
-            ' Writes the date in the current culture's short format.
-            _textBox.Text = e.Start.ToShortDateString
+            ' Writes the date day-first, as the box reads it.
+            _textBox.Text = e.Start.ToString("dd'/'MM'/'yyyy")
             DialogResult = DialogResult.OK
             ' Hidden, not closed, so it can be shown again.
             Me.Visible = False

@@ -54,6 +54,15 @@ Public Class mrTextbox
     Private _MaxDate As Date
     Private _Value As Date
 
+    ''' <summary>
+    ''' The box writes its dates day-first, "dd/mm/yyyy", so it reads them day-first in any culture.
+    ''' </summary>
+    Private Shared ReadOnly DayFirst As New Globalization.DateTimeFormatInfo With {.ShortDatePattern = "dd/MM/yyyy"}
+
+    Private Shared Function IsDayFirstDate(text As String) As Boolean
+        Return Date.TryParse(text, DayFirst, Globalization.DateTimeStyles.None, Nothing)
+    End Function
+
 
     Private WithEvents btn As Button
     ' Boolean value stores whether to show Button
@@ -254,6 +263,7 @@ Public Class mrTextbox
             rect = New Rectangle(0, 0, Me.Width - _BorderSize, Me.Height - _BorderSize)
             g.DrawRectangle(p, rect)
             g.Dispose()
+            p.Dispose()
         End If
 
         Dim x As Integer
@@ -363,6 +373,10 @@ Public Class mrTextbox
         End Get
         Set(ByVal Value As String)
             cDecimalSign = Value
+            ' Typing, leaving and entering the box all use this sign; groups use the other of "."
+            ' and ",".
+            DecSeparator = Value
+            GroupeSeparator = If(Value = ".", ",", ".")
         End Set
     End Property
     <Browsable(False)> _
@@ -562,7 +576,7 @@ Public Class mrTextbox
             If _InputType = _IType.Date Then
                 If Trim(Me.Text) <> "" Then
                     Try
-                        Dim valoredatatime As Date = Date.Parse(Me.Text)
+                        Dim valoredatatime As Date = Date.Parse(Me.Text, DayFirst)
                         risultato = valoredatatime.Day.ToString("00") & "/" & valoredatatime.Month.ToString("00") & "/" & valoredatatime.Year.ToString("0000")
                     Catch ex As Exception
                         MsgBox("ERROR !" & vbNewLine & vbNewLine & Me.Text & vbNewLine & vbNewLine & ex.Message, MsgBoxStyle.Exclamation, "ERROR DATE CONVERSION")
@@ -757,8 +771,7 @@ Public Class mrTextbox
                 Me._decimals = 0
                 Me._negativ = True
             End If
-            ' Date mode fills in today's short date in the current culture. MaxLength 10 fits
-            ' "dd/mm/yyyy".
+            ' Date mode fills in today's date, day-first. MaxLength 10 fits "dd/mm/yyyy".
             If Value = _IType.Date Then
                 Me._ErrorBeep = True
                 ' Every RemoveHandler/AddHandler pair in this class keeps
@@ -766,7 +779,7 @@ Public Class mrTextbox
                 ' delegate to the same method still matches the attached one. Each Remove must be
                 ' paired with an Add, or the mask is lost or runs twice.
                 RemoveHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
-                Me.Text = Today.ToShortDateString
+                Me.Text = Today.ToString("dd/MM/yyyy", DayFirst)
                 AddHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
                 Me.MaxLength = 10
             End If
@@ -899,16 +912,17 @@ Public Class mrTextbox
             Else
 
                 '#controllo sui decimali
-                If e.KeyChar = Chr(8) Or (e.KeyChar = "." And (e.KeyChar <> Me.GroupeSeparator)) Then
+                If e.KeyChar = Chr(8) Or (e.KeyChar = "." And (e.KeyChar <> Me.GroupeSeparator) And _InputType = _IType.Decimal And Not Me.Text.Contains(".")) Then
                 Else
                     'ricerca del separatore Di decimali max2
                     If Me.Range Then
                         ' The range test appends the digit to the end of the text, whatever the
                         ' caret position. With RangeMin 1, RangeMax 100 and text "10", typing "5"
-                        ' gives 105 and is rejected.
+                        ' gives 105 and is rejected. A value below RangeMin is kept as long as one
+                        ' more digit keeps it within RangeMax: with 10 to 99, "5" can become 50.
                         If Char.IsDigit(e.KeyChar) Then
                             newtext = Me.Text & e.KeyChar
-                            If Val(newtext) >= Me.RangeMin And Val(newtext) <= Me.RangeMax Then
+                            If (Val(newtext) >= Me.RangeMin Or Val(newtext) * 10 <= Me.RangeMax) And Val(newtext) <= Me.RangeMax Then
                                 Exit Sub
                             End If
                         End If
@@ -971,12 +985,13 @@ Public Class mrTextbox
         ' "mnDel" names used by the CM properties.
         Select Case sender.name
             Case "mnCut"
-                Windows.Forms.Clipboard.SetText(Me.SelectedText)
+                ' The clipboard takes no empty text, so nothing selected leaves it as it is.
+                If Me.SelectedText <> "" Then Windows.Forms.Clipboard.SetText(Me.SelectedText)
                 Me.SelectedText = ""
 
             Case "mnCopy"
                 If Me.SelectedText = "" Then
-                    Windows.Forms.Clipboard.SetText(Me.Text)
+                    If Me.Text <> "" Then Windows.Forms.Clipboard.SetText(Me.Text)
                 Else
                     Windows.Forms.Clipboard.SetText(Me.SelectedText)
                 End If
@@ -988,13 +1003,13 @@ Public Class mrTextbox
                     If IsNumeric(Windows.Forms.Clipboard.GetText) Then
                         If _InputType = _IType.Integer Then
 
-                            ' CInt rounds halves to even and throws on values outside the Integer
-                            ' range.
-                            Me.Text = CStr(CInt(Windows.Forms.Clipboard.GetText))
+                            ' Math.Round rounds halves to even, and a Double holds numbers past the
+                            ' Integer range.
+                            Me.Text = CStr(Math.Round(CDbl(Windows.Forms.Clipboard.GetText)))
                         ElseIf _InputType = _IType.Decimal Then
 
                             If _decimals = 0 Then
-                                Me.Text = CStr(CInt(Windows.Forms.Clipboard.GetText))
+                                Me.Text = CStr(Math.Round(CDbl(Windows.Forms.Clipboard.GetText)))
                             Else
                                 ' For example, "3.14159" with 2 decimal places pastes as 3.14.
                                 Me.Text = CStr(Math.Round(CDbl(Windows.Forms.Clipboard.GetText), _decimals))
@@ -1006,11 +1021,11 @@ Public Class mrTextbox
                     End If
                 Else
                     ' With no selection the clipboard text goes in at the caret. A non-empty
-                    ' selection replaces the whole text, not only the selection.
+                    ' selection is replaced, and the rest of the text stays.
                     If Me.SelectedText = "" Then
                         Me.SelectedText = Windows.Forms.Clipboard.GetText
                     Else
-                        Me.Text = Windows.Forms.Clipboard.GetText
+                        Me.SelectedText = Windows.Forms.Clipboard.GetText
                     End If
                 End If
             Case "mnDel"
@@ -1060,8 +1075,8 @@ Public Class mrTextbox
 
 
                 If Not Me.Text.Trim = "" Then
-                    If IsDate(Me.Text) Then
-                        Me._Value = CDate(Me.Text)
+                    If IsDayFirstDate(Me.Text) Then
+                        Me._Value = Date.Parse(Me.Text, DayFirst)
                     End If
                 End If
 
@@ -1143,8 +1158,8 @@ Public Class mrTextbox
                 RemoveHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
                 Me.Text = newTMP
                 If Not Me.Text.Trim = "" Then
-                    If IsDate(Me.Text) Then
-                        Me._Value = CDate(Me.Text)
+                    If IsDayFirstDate(Me.Text) Then
+                        Me._Value = Date.Parse(Me.Text, DayFirst)
                     End If
                 End If
                 AddHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
@@ -1193,7 +1208,7 @@ Public Class mrTextbox
         If InStr(1, kValue, KKSep, CompareMethod.Text) = 0 Then
 
             ' In this branch KKLen is the length before separators are replaced. Lengths 5 and 7
-            ' match no case and leave the text as typed for the IsDate test.
+            ' match no case and leave the text as typed for the IsDayFirstDate test.
             If KKLen < 4 Then
                 'errore
                 If _ErrorBeep Then GoBeep() : 'errore
@@ -1261,7 +1276,7 @@ Public Class mrTextbox
 
         ' A result that is not a date clears the box. A blank input is replaced by today's date.
         If Not Trim(OutData) = "" Then
-            If Not IsDate(OutData) Then
+            If Not IsDayFirstDate(OutData) Then
                 If _ErrorBeep Then GoBeep() : 'errore
                 OutData = ""
             End If
@@ -1276,8 +1291,8 @@ Public Class mrTextbox
             RemoveHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
             Me.Text = Now.Day.ToString("00") & "/" & CStr(Now.Month.ToString("00")) & "/" & CStr(Now.Year.ToString("0000"))
             If Not Me.Text.Trim = "" Then
-                If IsDate(Me.Text) Then
-                    Me._Value = CDate(Me.Text)
+                If IsDayFirstDate(Me.Text) Then
+                    Me._Value = Date.Parse(Me.Text, DayFirst)
                 End If
             End If
             AddHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
@@ -1346,7 +1361,7 @@ Public Class mrTextbox
 
                 ' The key code, not the typed character, is converted. Letter keys always give
                 ' "A"–"Z" whatever the Shift state, so ValidCharaters must list letters in
-                ' uppercase.
+                ' uppercase. The keypad's digit keys give "0"–"9".
                 If Not _
                 (e.KeyCode = Keys.Left _
                 Or e.KeyCode = Keys.Right _
@@ -1362,6 +1377,7 @@ Public Class mrTextbox
                 Or e.KeyCode = Keys.PageDown) Then
                     'char
                     Dim MyChr As String = ChrW(CInt(e.KeyCode))
+                    If e.KeyCode >= Keys.NumPad0 And e.KeyCode <= Keys.NumPad9 Then MyChr = CStr(e.KeyCode - Keys.NumPad0)
                     If CharacterCasing = CharacterCasing.Upper Then
                         MyChr = MyChr.ToUpper
                     End If
@@ -1376,6 +1392,9 @@ Public Class mrTextbox
                 End If
             End If
             '# Autotab
+            ' Keys below Space and from PageUp to Delete (navigation, deletion, Shift, Ctrl, Alt)
+            ' type nothing, so they never auto-tab either.
+            If e.KeyCode < Keys.Space Or (e.KeyCode >= Keys.PageUp And e.KeyCode <= Keys.Delete) Then upperCasing = True
             If (Text.Length >= Me.MaxLength - 1) And Me.AutoTab And (Not upperCasing) Then
                 ' The current key is not suppressed. With MaxLength 50, a key typed at 49
                 ' characters fills the box and the queued Tab then moves on. This applies only to
@@ -1431,7 +1450,7 @@ Public Class mrTextbox
 
             ' Removes the group separators that Validating adds, so Val can read the number. For
             ' example, "1,234.50" becomes " 1234.5". Str$ always uses "." and adds a leading space
-            ' to non-negative numbers.
+            ' to non-negative numbers; a Decimal box then shows DecimalSign in its place.
             If (_InputType = _IType.Decimal Or _InputType = _IType.Integer) AndAlso Not Trim(buffer) = "" Then
 
                 If cDecimalSign = "." Then
@@ -1447,7 +1466,7 @@ Public Class mrTextbox
                     ' becomes 4.
                     Me.Text = Str$(Math.Round(Val(buffer), 0))
                 Else
-                    Me.Text = Str$(Val(buffer))
+                    Me.Text = Replace(Str$(Val(buffer)), ".", cDecimalSign)
                 End If
 
                 AddHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
@@ -1523,7 +1542,7 @@ Public Class mrTextbox
                         buffer = Replace(buffer, ",", "")
                     Else
                         buffer = Replace(buffer, ".", "")
-                        buffer = Replace(buffer, ",", cDecimalSign)
+                        buffer = Replace(buffer, ",", ".")
                     End If
 
                     RemoveHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
@@ -1550,7 +1569,7 @@ Public Class mrTextbox
                     buffer = Replace(buffer, ",", "")
                 Else
                     buffer = Replace(buffer, ".", "")
-                    buffer = Replace(buffer, ",", cDecimalSign)
+                    buffer = Replace(buffer, ",", ".")
                 End If
 
                 Dim convdouble As Double = CDbl(Val(buffer))
@@ -1566,14 +1585,15 @@ Public Class mrTextbox
 
                 buffer = Replace(buffer, "-", "")
 
+                ' The separators follow DecimalSign, so that GotFocus reads the text back. With "."
+                ' they are en-US's: 1234.5 with 2 places gives "1,234.50", and a blank box "0.00".
+                Dim formato As New Globalization.NumberFormatInfo With {.NumberDecimalSeparator = DecSeparator, .NumberGroupSeparator = GroupeSeparator}
                 If _decimals > 0 Then
 
-                    ' The en-US format always uses "," for groups and "." for decimals. 1234.5
-                    ' with 2 places gives "1,234.50", and a blank box gives "0.00".
-                    risultato = convdouble.ToString("N" & _decimals.ToString, New Globalization.CultureInfo("en-US"))
+                    risultato = convdouble.ToString("N" & _decimals.ToString, formato)
 
                 Else
-                    risultato = Math.Round(CDbl(Val(buffer)), 0).ToString("N0", New Globalization.CultureInfo("en-US"))
+                    risultato = Math.Round(convdouble, 0).ToString("N0", formato)
                     'problemi forse sulle impostazioni d eploy del programma
                 End If
 
@@ -1616,12 +1636,11 @@ Public Class mrTextbox
             Me.AutoTab = False  'disattiva la modalita autotab per il caso date
             If Me.Text = "" And Not _allowEmptyDateTextValue Then
                 RemoveHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
-                ' In a custom format "/" becomes the current culture's date separator, unlike the
-                ' literal "/" written by the Value setter.
-                Me.Text = Me.Value.ToString("dd/MM/yyyy")
+                ' DayFirst's date separator is "/", as in the text the Value setter writes.
+                Me.Text = Me.Value.ToString("dd/MM/yyyy", DayFirst)
                 If Not Me.Text.Trim = "" Then
-                    If IsDate(Me.Text) Then
-                        Me._Value = CDate(Me.Text)
+                    If IsDayFirstDate(Me.Text) Then
+                        Me._Value = Date.Parse(Me.Text, DayFirst)
                     End If
                 End If
                 AddHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
@@ -1651,14 +1670,14 @@ Public Class mrTextbox
                 Exit Sub
             End If
             '#imposta la data odierna se non valida'
-            If Not Me.Text.Trim = "" And Not IsDate(Me.Text.Trim) Then
+            If Not Me.Text.Trim = "" And Not IsDayFirstDate(Me.Text.Trim) Then
 
                 RemoveHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
                 Me.Text = Now.Day.ToString("00") & "/" & CStr(Now.Month.ToString("00")) & "/" & CStr(Now.Year.ToString("0000"))
                 Me.SelectionStart = 10
                 If Not Me.Text.Trim = "" Then
-                    If IsDate(Me.Text) Then
-                        Me._Value = CDate(Me.Text)
+                    If IsDayFirstDate(Me.Text) Then
+                        Me._Value = Date.Parse(Me.Text, DayFirst)
                     End If
                 End If
                 AddHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)

@@ -49,10 +49,11 @@ Public Class ControlPartsTests
 
     <Fact>
     Public Sub EnterMovesFocusOnAndUpMovesItBack()
-        Dim first As New mrTextbox, second As New mrTextbox With {.Top = 40}
+        Dim first As New mrTextbox With {.MaxLength = 3, .Text = "ab"}, second As New mrTextbox With {.Top = 40}
         Form.Controls.AddRange({first, second})
         ' Each key is raised once its box holds the focus; SendKeys needs the form's own message loop.
-        Dim moves = {(first, Keys.Enter), (second, Keys.Up)}
+        ' Backspace in the all but full first box leaves the focus there.
+        Dim moves = {(first, Keys.Back), (first, Keys.Enter), (second, Keys.Up)}
         Dim done As Integer
         Dim limit As Date = Now.AddSeconds(10)
         Dim stepper As New Timer With {.Interval = 100, .Enabled = True}
@@ -79,6 +80,8 @@ Public Class ControlPartsTests
         menu("mnCut").PerformClick()
         Assert.Equal("hello ", box.Text)
         Assert.Equal("world", Clipboard.GetText())
+        menu("mnCut").PerformClick()
+        Assert.Equal("world", Clipboard.GetText())
 
         box.Select(0, 0)
         menu("mnCopy").PerformClick()
@@ -87,9 +90,15 @@ Public Class ControlPartsTests
         box.Select(1, 0)
         menu("mnPaste").PerformClick()
         Assert.Equal("hXYello ", box.Text)
+        box.Select(3, 4)
+        menu("mnPaste").PerformClick()
+        Assert.Equal("hXYXY ", box.Text)
         box.Select(0, 3)
         menu("mnDel").PerformClick()
-        Assert.Equal("ello ", box.Text)
+        Assert.Equal("XY ", box.Text)
+        box.Text = ""
+        menu("mnCopy").PerformClick()
+        Assert.Equal("XY", Clipboard.GetText())
     End Sub
 
     <Fact>
@@ -102,6 +111,9 @@ Public Class ControlPartsTests
         Clipboard.SetText("abc")
         paste.PerformClick()
         Assert.Equal("13", box.Text)
+        Clipboard.SetText("12345678901")
+        paste.PerformClick()
+        Assert.Equal("12345678901", box.Text)
     End Sub
 
     <Fact>

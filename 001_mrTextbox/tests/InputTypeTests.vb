@@ -8,6 +8,7 @@ Public Class InputTypeTests
         Assert.False(KeyDown(box, Keys.B).SuppressKeyPress)
         Assert.True(KeyDown(box, Keys.D).SuppressKeyPress)
         Assert.False(KeyDown(box, Keys.Back).SuppressKeyPress)
+        Assert.False(KeyDown(box, Keys.NumPad1).SuppressKeyPress)
     End Sub
 
     <Fact>
@@ -29,6 +30,11 @@ Public Class InputTypeTests
         box.Text = "10"
         Assert.True(KeyPress(box, "5"c).Handled)
         Assert.False(KeyPress(box, "0"c).Handled)
+
+        box.RangeMin = 10
+        box.RangeMax = 99
+        box.Text = ""
+        Assert.False(KeyPress(box, "5"c).Handled)
     End Sub
 
     <Fact>
@@ -55,6 +61,21 @@ Public Class InputTypeTests
         Assert.Equal("1,234.50", box.Text)
         Raise(box, "OnGotFocus", EventArgs.Empty)
         Assert.Equal(" 1234.5", box.Text)
+
+        box.DecimalPlaces = 0
+        box.Text = "-1234.6"
+        Validate(box)
+        Assert.Equal("-1,235", box.Text)
+
+        box.DecimalPlaces = 2
+        box.DecimalSign = ","
+        box.Text = ""
+        Type(box, "1234,5")
+        Validate(box)
+        Assert.Equal("1.234,50", box.Text)
+        Raise(box, "OnGotFocus", EventArgs.Empty)
+        Validate(box)
+        Assert.Equal("1.234,50", box.Text)
     End Sub
 
     <Fact>
@@ -72,6 +93,14 @@ Public Class InputTypeTests
 
         box.Value = New Date(2025, 3, 4)
         Assert.Equal("04/03/2025", box.Text)
+
+        ' The box writes day-first in a month-first culture too, and reads its text back so.
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Validate(box)
+        Assert.Equal(New Date(2025, 3, 4), box.Value)
+        box.Value = New Date(2025, 12, 25)
+        Validate(box)
+        Assert.Equal("25/12/2025", box.Text)
     End Sub
 
     <Fact>

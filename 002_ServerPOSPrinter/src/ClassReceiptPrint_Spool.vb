@@ -105,7 +105,7 @@ Public Class ClassReceiptPrint_Spool
     Public Shared Function WritePrinter(ByVal hPrinter As IntPtr,
     ByVal pBytes As IntPtr,
     ByVal dwCount As Int32,
-    ByRef dwWritten As Int32) As Long
+    ByRef dwWritten As Int32) As Boolean
     End Function
 
     <DllImport("kernel32.dll",
@@ -476,7 +476,8 @@ Public Class ClassReceiptPrint_Spool
 
 
             'Print raw data directly to the printer (RAW mode)
-            Dim pdf As PRINTER_DEFAULTS = New PRINTER_DEFAULTS With {.DesiredAccess = PRINTER_ALL_ACCESS}
+            ' Use access is all that printing needs, and an ordinary account has it.
+            Dim pdf As PRINTER_DEFAULTS = New PRINTER_DEFAULTS With {.DesiredAccess = PRINTER_ACCESS_USE}
             ' OpenPrinterA marshals the name as ANSI, so printer names with characters outside the
             ' system code page cannot be matched.
             If (OpenPrinter(szPrinterName.Normalize(), printerHandle, pdf)) Then
@@ -502,9 +503,10 @@ Public Class ClassReceiptPrint_Spool
             Console.WriteLine(String.Format("ErrorEX {0} SendBytesToPrinter {1} - {2}{3}", pos, ex.Message, szPrinterName, Environment.NewLine))
         Finally
             ' Runs whenever OpenPrinter returned a handle, so the printer is closed on every path,
-            ' including after an exception.
+            ' including after an exception. A document that was started (pos 3) and not yet ended
+            ' (pos 7) is ended here.
             If printerHandle <> IntPtr.Zero Then
-                EndDocPrinter(printerHandle)
+                If pos > 2 And pos < 7 Then EndDocPrinter(printerHandle)
                 ClosePrinter(printerHandle)
             End If
         End Try
@@ -521,33 +523,34 @@ Public Class ClassReceiptPrint_Spool
     ''' missing file throws before any unmanaged memory is allocated.
     ''' </summary>
     Public Shared Async Function SendFileToPrinter(ByVal szPrinterName As String, ByVal szFileName As String) As Task(Of Boolean)
-        'Open the file.
-        Dim fs As New FileStream(szFileName, FileMode.Open)
+        'Open the file, for reading only, and close it on every path.
+        Using fs As New FileStream(szFileName, FileMode.Open, FileAccess.Read)
 
-        'Create a BinaryReader on the file.
-        Dim br = New BinaryReader(fs)
+            'Create a BinaryReader on the file.
+            Dim br = New BinaryReader(fs)
 
-        Dim bytes As Byte() = New Byte(CInt(fs.Length)) {}
+            Dim bytes As Byte() = New Byte(CInt(fs.Length)) {}
 
-        'Read the contents of the file into the byte array.
-        bytes = br.ReadBytes(CType(CInt(fs.Length), Integer))
+            'Read the contents of the file into the byte array.
+            bytes = br.ReadBytes(CType(CInt(fs.Length), Integer))
 
-        'Allocate some unmanaged memory for those bytes.
-        Dim pUnmanagedBytes As IntPtr = Marshal.AllocCoTaskMem(CInt(fs.Length))
+            'Allocate some unmanaged memory for those bytes.
+            Dim pUnmanagedBytes As IntPtr = Marshal.AllocCoTaskMem(CInt(fs.Length))
 
-        'Copy the managed byte array into the unmanaged array.
-        Marshal.Copy(bytes, 0, pUnmanagedBytes, CInt(fs.Length))
+            'Copy the managed byte array into the unmanaged array.
+            Marshal.Copy(bytes, 0, pUnmanagedBytes, CInt(fs.Length))
 
-        'Send the unmanaged bytes to the printer.
-        Dim bSuccess As Boolean = Await SendBytesToPrinter(szPrinterName, pUnmanagedBytes, CInt(fs.Length))
+            'Send the unmanaged bytes to the printer.
+            Dim bSuccess As Boolean = Await SendBytesToPrinter(szPrinterName, pUnmanagedBytes, CInt(fs.Length))
 
-        'Free the unmanaged memory that you allocated earlier.
-        Marshal.FreeCoTaskMem(pUnmanagedBytes)
+            'Free the unmanaged memory that you allocated earlier.
+            Marshal.FreeCoTaskMem(pUnmanagedBytes)
 
-        'Close the file.
-        br.Close()
+            'Close the file.
+            br.Close()
 
-        Return bSuccess
+            Return bSuccess
+        End Using
     End Function
 
     ''' <summary>

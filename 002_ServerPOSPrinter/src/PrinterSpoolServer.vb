@@ -94,13 +94,19 @@ Module PrinterSpoolServer
         If Not Directory.Exists(GLB_PATH_PRINTER_SPOOL_WAITING) Then Directory.CreateDirectory(GLB_PATH_PRINTER_SPOOL_WAITING)
 
         Dim watcher As New StampaWatcher()
+        Dim avviati As New HashSet(Of String)
 
 
         Do
             Try
                 ' A job leaves WAITING only when its task moves it, so each pass lists every file
-                ' still there. Extensions other than .PNG and .ESCPOS are never moved.
-                For Each f In Directory.GetFiles(GLB_PATH_PRINTER_SPOOL_WAITING, "*.*")
+                ' still there. Extensions other than .PNG and .ESCPOS are never moved. avviati
+                ' holds the files already handed to a task, so a slow job is started only once;
+                ' a file is forgotten when it has left WAITING.
+                Dim files As String() = Directory.GetFiles(GLB_PATH_PRINTER_SPOOL_WAITING, "*.*")
+                avviati.IntersectWith(files)
+                For Each f In files
+                    If Not avviati.Add(f) Then Continue For
                     Console.WriteLine("Printing: " & Path.GetFileName(f))
 
                     Try
@@ -240,6 +246,8 @@ Public Class StampaWatcher
 
         Catch ex As Exception
             Console.WriteLine("Error: " & ex.Message)
+            ' Passed on, so that ElaboraFileIMG moves the job to ERROR.
+            Throw
         End Try
 
     End Sub
@@ -279,11 +287,14 @@ Public Class StampaWatcher
         Try
 
             Dim printerHelper As New ClassReceiptPrint_Spool()
-            Await printerHelper.SendStringToPrinter(nomeStampante, sTestoFile)
+            If Not Await printerHelper.SendStringToPrinter(nomeStampante, sTestoFile) Then
+                Throw New IOException("The printer did not take the job: " & nomeStampante)
+            End If
 
 
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message)
+            ' Passed on, so that ElaboraFileTXT logs it and moves the job to ERROR.
+            Throw
         End Try
 
     End Function

@@ -62,7 +62,7 @@ int StartPagePrinter(PRINTER *hPrinter) { return hPrinter->doc_open; }
 
 int EndPagePrinter(PRINTER *hPrinter) { return hPrinter->doc_open; }
 
-int64_t WritePrinter(PRINTER *hPrinter, const char *pBytes, int dwCount, int *dwWritten)
+int WritePrinter(PRINTER *hPrinter, const char *pBytes, int dwCount, int *dwWritten)
 {
     *dwWritten = 0;
     if (!hPrinter->doc_open)

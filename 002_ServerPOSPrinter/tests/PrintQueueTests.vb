@@ -83,12 +83,31 @@ Public Class PrintQueueTests
     End Sub
 
     <Fact>
-    Public Sub JobWithoutPrinterNameMovesToErrorAndPrintsNothing()
+    Public Sub JobsThatCannotPrintMoveToErrorAndPrintNothing()
         Dim marker As String = "NO PRINTER " & Guid.NewGuid().ToString("N")
-        Dim name As String = marker.Replace(" ", "") & ".ESCPOS"
-        Queue_Job(name, Sub(f) File.WriteAllText(f, marker))
-        WaitUntil(Function() File.Exists(Path.Combine(Server.SpoolFolder("ERROR"), name)), "moved to ERROR")
+        Dim unknown As String = SanitizePrinterName("NO SUCH QUEUE") & "_" & Guid.NewGuid().ToString("N")
+        Dim names As String() = {marker.Replace(" ", "") & ".ESCPOS", unknown & ".ESCPOS", unknown & ".PNG"}
+        Queue_Job(names(0), Sub(f) File.WriteAllText(f, marker))
+        Queue_Job(names(1), Sub(f) File.WriteAllText(f, marker))
+        Queue_Job(names(2), Sub(f) Call New Bitmap(4, 4).Save(f, Imaging.ImageFormat.Png))
+        For Each name As String In names
+            WaitUntil(Function() File.Exists(Path.Combine(Server.SpoolFolder("ERROR"), name)), "moved to ERROR: " & name)
+        Next
         Assert.DoesNotContain(Printed(), Function(f) File.ReadAllText(f).Contains(marker))
+    End Sub
+
+    ''' <summary>A job whose move fails stays in WAITING, and the next passes leave it alone.</summary>
+    <Fact>
+    Public Sub JobStillWaitingIsPrintedOnce()
+        Dim name As String = SanitizePrinterName(Queue) & "_" & Guid.NewGuid().ToString("N") & ".ESCPOS"
+        For Each folder As String In {"PRINTED", "ERROR"}
+            Directory.CreateDirectory(Server.SpoolFolder(folder))
+            File.WriteAllText(Path.Combine(Server.SpoolFolder(folder), name), "")
+        Next
+        Queue_Job(name, Sub(f) File.WriteAllText(f, name))
+        WaitUntil(Function() Printed().Any(Function(f) File.ReadAllText(f).Contains(name)), "printed")
+        Thread.Sleep(3000)
+        Assert.Single(Printed(), Function(f) File.ReadAllText(f).Contains(name))
     End Sub
 
     <Fact>
@@ -109,7 +128,10 @@ Public Class PrintQueueTests
         Dim file As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".bin")
         IO.File.WriteAllBytes(file, bytes)
         Dim before As String() = Printed()
-        Assert.True(ClassReceiptPrint_Spool.SendFileToPrinter(Queue, file).Result)
+        ' Another program that holds the file open for reading does not stop it.
+        Using held As New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.Read)
+            Assert.True(ClassReceiptPrint_Spool.SendFileToPrinter(Queue, file).Result)
+        End Using
         WaitUntil(Function() Printed().Except(before).Any(Function(f) IO.File.ReadAllBytes(f).SequenceEqual(bytes)), "file printed")
     End Sub
 
