@@ -489,7 +489,7 @@ Public Class ClassReceiptPrint_Spool
                         ' Write your printer-specific bytes to the printer.
                         Dim dwWritten As Integer = 0
                         ' Success is taken from the WritePrinter return value alone.
-                        bSuccess = (WritePrinter(printerHandle, pBytes, dwCount, dwWritten) <> 0)
+                        bSuccess = WritePrinter(printerHandle, pBytes, dwCount, dwWritten)
                         pos = 5
                         EndPagePrinter(printerHandle)
                         pos = 6
