@@ -900,7 +900,7 @@ Public Class mrTextbox
         '#se diverso da 0 (no limitazioni)
         If _InputType <> _IType.NoValidation Then
             'specifico data
-            If _InputType = 3 Then
+            If _InputType = _IType.Date Then
 
                 ' Date boxes accept only digits, backspace, "/", "-" and space. Other keys are
                 ' replaced with Chr(0) so nothing is inserted.
@@ -1355,7 +1355,7 @@ Public Class mrTextbox
         MoveKeyPressed = False
         Dim upperCasing As Boolean = False
         'String
-        If _InputType = 0 Then
+        If _InputType = _IType.NoValidation Then
             'se sono stati assegnati elementi validi
             If Not ValidCharaters = "" Then
 
