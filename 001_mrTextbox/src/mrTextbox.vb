@@ -599,7 +599,7 @@ Public Class mrTextbox
             Return Me.ContextMenuStrip.Items("mnDel").Text
         End Get
         Set(ByVal Value As String)
-            Me.ContextMenuStrip.Items("mnDel").Text = CStr(Value)
+            Me.ContextMenuStrip.Items("mnDel").Text = Value
         End Set
     End Property
 
@@ -612,7 +612,7 @@ Public Class mrTextbox
             Return Me.ContextMenuStrip.Items("mnCut").Text
         End Get
         Set(ByVal Value As String)
-            Me.ContextMenuStrip.Items("mnCut").Text = CStr(Value)
+            Me.ContextMenuStrip.Items("mnCut").Text = Value
         End Set
     End Property
 
@@ -625,7 +625,7 @@ Public Class mrTextbox
             Return Me.ContextMenuStrip.Items("mnCopy").Text
         End Get
         Set(ByVal Value As String)
-            Me.ContextMenuStrip.Items("mnCopy").Text = CStr(Value)
+            Me.ContextMenuStrip.Items("mnCopy").Text = Value
         End Set
     End Property
 
@@ -638,7 +638,7 @@ Public Class mrTextbox
             Return Me.ContextMenuStrip.Items("mnPaste").Text
         End Get
         Set(ByVal Value As String)
-            Me.ContextMenuStrip.Items("mnPaste").Text = CStr(Value)
+            Me.ContextMenuStrip.Items("mnPaste").Text = Value
         End Set
     End Property
 
@@ -1022,11 +1022,7 @@ Public Class mrTextbox
                 Else
                     ' With no selection the clipboard text goes in at the caret. A non-empty
                     ' selection is replaced, and the rest of the text stays.
-                    If Me.SelectedText = "" Then
-                        Me.SelectedText = Windows.Forms.Clipboard.GetText
-                    Else
-                        Me.SelectedText = Windows.Forms.Clipboard.GetText
-                    End If
+                    Me.SelectedText = Windows.Forms.Clipboard.GetText
                 End If
             Case "mnDel"
                 Me.SelectedText = ""
@@ -1289,7 +1285,7 @@ Public Class mrTextbox
         Else
             ' Only this path also stores _Value. The other path leaves it to CheckMaskFormat.
             RemoveHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
-            Me.Text = Now.Day.ToString("00") & "/" & CStr(Now.Month.ToString("00")) & "/" & CStr(Now.Year.ToString("0000"))
+            Me.Text = Now.Day.ToString("00") & "/" & Now.Month.ToString("00") & "/" & Now.Year.ToString("0000")
             If Not Me.Text.Trim = "" Then
                 If IsDayFirstDate(Me.Text) Then
                     Me._Value = Date.Parse(Me.Text, DayFirst)
@@ -1572,7 +1568,7 @@ Public Class mrTextbox
                     buffer = Replace(buffer, ",", ".")
                 End If
 
-                Dim convdouble As Double = CDbl(Val(buffer))
+                Dim convdouble As Double = Val(buffer)
                 If convdouble < 1 And convdouble > 0 Then
                     buffer = "0" & Trim(Str$(convdouble))
                 Else
@@ -1664,7 +1660,7 @@ Public Class mrTextbox
             ' puts the caret after "dd/mm/yyyy".
             If Me.Text.Trim = "" And Not _allowEmptyDateTextValue Then
                 RemoveHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
-                Me.Text = Now.Day.ToString("00") & "/" & CStr(Now.Month.ToString("00")) & "/" & CStr(Now.Year.ToString("0000"))
+                Me.Text = Now.Day.ToString("00") & "/" & Now.Month.ToString("00") & "/" & Now.Year.ToString("0000")
                 Me.SelectionStart = 10
                 AddHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
                 Exit Sub
@@ -1673,7 +1669,7 @@ Public Class mrTextbox
             If Not Me.Text.Trim = "" And Not IsDayFirstDate(Me.Text.Trim) Then
 
                 RemoveHandler Me.TextChanged, New System.EventHandler(AddressOf Me.numericTexbox_TextChanged)
-                Me.Text = Now.Day.ToString("00") & "/" & CStr(Now.Month.ToString("00")) & "/" & CStr(Now.Year.ToString("0000"))
+                Me.Text = Now.Day.ToString("00") & "/" & Now.Month.ToString("00") & "/" & Now.Year.ToString("0000")
                 Me.SelectionStart = 10
                 If Not Me.Text.Trim = "" Then
                     If IsDayFirstDate(Me.Text) Then
