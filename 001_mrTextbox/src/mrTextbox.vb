@@ -1123,23 +1123,23 @@ Public Class mrTextbox
                     ' Each character is compared with the mask at its position in the original
                     ' text, not in the output. For example, "12-05/2012" drops the "-" and becomes
                     ' "1205/2012".
-                    Dim datahine As String = Mid(bufferSCELTA, i, 1)
+                    Dim MaskChr As String = Mid(bufferSCELTA, i, 1)
 
                     result = 0 'inizializza il risultato.
 
-                    If datahine = "9" And (Asc(TextChr) >= 48 And Asc(TextChr) <= 57) Then
+                    If MaskChr = "9" And (Asc(TextChr) >= 48 And Asc(TextChr) <= 57) Then
                         result = 1
                     End If
 
                     'se la maschero coincide |x|
-                    If datahine = TextChr Then
+                    If MaskChr = TextChr Then
                         result = 1
                     End If
 
 
                     ' A digit is also accepted where the mask has "/", so unseparated digits pass
                     ' this filter.
-                    If datahine = "/" And (Asc(TextChr) >= 48 And Asc(TextChr) <= 57) Then
+                    If MaskChr = "/" And (Asc(TextChr) >= 48 And Asc(TextChr) <= 57) Then
                         ' Aggiunge un carattere numerico alla fine del risultato.
                         result = 1
                     End If
