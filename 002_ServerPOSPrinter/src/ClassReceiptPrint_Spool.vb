@@ -318,7 +318,6 @@ Public Class ClassReceiptPrint_Spool
     ''' </summary>
     Public Shared Function CreateESCPOSlogo(ByVal myBitmap As Bitmap) As String
         Dim nThreshold As Integer = 127
-        Dim nBytes As Integer = myBitmap.Width * myBitmap.Height
         Dim strPrint As String = String.Empty
 
         Try
@@ -391,7 +390,7 @@ Public Class ClassReceiptPrint_Spool
                                 bit_set = (myPixels(pos) <> &H0)
                             End If
                             ' The most significant bit is the top dot of each 8-dot group.
-                            curByte = CType((curByte Or CType(If(bit_set, 1, 0) << (7 - bit), Byte)), Byte)
+                            curByte = curByte Or CType(If(bit_set, 1, 0) << (7 - bit), Byte)
                             bit += 1
                         Loop While bit <= 7
                         strPrint = strPrint & Chr(curByte)
@@ -529,10 +528,8 @@ Public Class ClassReceiptPrint_Spool
             'Create a BinaryReader on the file.
             Dim br = New BinaryReader(fs)
 
-            Dim bytes As Byte() = New Byte(CInt(fs.Length)) {}
-
             'Read the contents of the file into the byte array.
-            bytes = br.ReadBytes(CType(CInt(fs.Length), Integer))
+            Dim bytes As Byte() = br.ReadBytes(CInt(fs.Length))
 
             'Allocate some unmanaged memory for those bytes.
             Dim pUnmanagedBytes As IntPtr = Marshal.AllocCoTaskMem(CInt(fs.Length))
@@ -557,10 +554,7 @@ Public Class ClassReceiptPrint_Spool
     ''' Returns -1 on success and 0 on failure, the Visual Basic True/False integer convention.
     ''' </summary>
     Public Async Function SendOpenCashDrawer(ByVal szPrinterName As String) As Task(Of Integer)
-        Dim strPrint As String = String.Empty
-        strPrint = AsciiControlChars.ESCPOS_OPEN_CASHDRAWER
-
-        Dim bSuccess = Await SendStringToPrinter(szPrinterName, strPrint)
+        Dim bSuccess = Await SendStringToPrinter(szPrinterName, AsciiControlChars.ESCPOS_OPEN_CASHDRAWER)
 
         Return If(bSuccess, -1, 0)
 

@@ -136,8 +136,7 @@ Module PrinterSpoolServer
 
     Public Function GetCountryISOCode() As String
         ' Two-letter region code of the current Windows region, for example "IT".
-        Dim sRes As String = System.Globalization.RegionInfo.CurrentRegion.TwoLetterISORegionName
-        Return sRes
+        Return System.Globalization.RegionInfo.CurrentRegion.TwoLetterISORegionName
     End Function
 
     ''' <summary>
