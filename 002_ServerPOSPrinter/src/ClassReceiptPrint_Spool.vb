@@ -381,8 +381,8 @@ Public Class ClassReceiptPrint_Spool
                             ' vertLines is always a multiple of 24, so the division is exact and
                             ' the row is vertLines + i3Value*8 + bit. Example: vertLines 24,
                             ' i3Value 1, bit 2 gives row 34.
-                            Dim color As Integer = CType((((vertLines) / 8 + i3Value) * 8 + bit), Integer) * myBitmap.Width
-                            Dim pos As Integer = color + x
+                            Dim rowStart As Integer = CType((((vertLines) / 8 + i3Value) * 8 + bit), Integer) * myBitmap.Width
+                            Dim pos As Integer = rowStart + x
                             Dim bit_set As Boolean = False
                             ' Rows past the bottom of the image are sent as blank, padding the
                             ' last band to 24 dots.
